@@ -39,7 +39,7 @@ namespace LMC
 		private string current_file	= "";
 		private bool saved = true;
 		private Timer timer1 = new Timer();
-		private HashSet<string> inst = new HashSet<string> { "ADD", "SUB", "STA", "LDA", "BRA", "BRZ", "BRP", "INP", "OUT", "HLT" };
+		private HashSet<string> inst = new HashSet<string> { "ADD", "SUB", "STA", "LDA", "BRA", "BRZ", "BRP", "INP", "OUT", "HLT", "DAT" };
 		Color lightGreen = Color.FromArgb(255, 128, 255, 128);
 
 		private MenuStrip menuStrip1 = new MenuStrip();

@@ -119,6 +119,7 @@ namespace LMC
             // Load resets value each time the form is shown, so a reused instance closed by the
             // title bar reports zero, as Cancel does.
             this.value = 0;
+            this.textBox1_TextChanged(sender, e);
         }
 
         private void textBox1_KeyUp(object sender, KeyEventArgs e)
