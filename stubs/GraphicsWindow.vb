@@ -98,12 +98,14 @@ Namespace Microsoft.SmallBasic.Library
             End Set
         End Property
 
-        ' 0 keeps the window at a fixed size.
+        ' 0 keeps the window at a fixed size; the client size stays as it was.
         Public Shared WriteOnly Property CanResize As Primitive
             Set(value As Primitive)
                 OnWindow(Sub()
+                             Dim client As Size = Window.ClientSize
                              Window.FormBorderStyle = If(value = 0, FormBorderStyle.FixedSingle, FormBorderStyle.Sizable)
                              Window.MaximizeBox = value <> 0
+                             Window.ClientSize = client
                          End Sub)
             End Set
         End Property
