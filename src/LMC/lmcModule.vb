@@ -701,7 +701,7 @@ Module lmcModule
                 accumulator = Convert.ToInt32(inputText) 'user input goes through here.
                 inputText = ""
                 Controls.SetTextBoxText(accumulatorBox, accumulator)
-                codeNumber = 13
+                If stepOn Then codeNumber = 13
                 negative = False 'used for negative number input.
                 message()
 

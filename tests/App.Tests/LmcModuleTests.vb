@@ -76,10 +76,6 @@ Public Class LmcModuleTests
     Private Shared Sub Assemble(ParamArray lines As String())
         If Shown("STOP") Then Press("STOP")
         Eventually(Function() Shown(" RUN "))
-        ' Enter's handler sets codeNumber to 13 for its message; when that lands while RUN's loop
-        ' is between fetching an INP and decoding it, the INP is passed over and inputEntered
-        ' stays set for the next INP. Each test starts with it cleared.
-        program.GetField("inputEntered", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
         Window.Invoke(Sub() Window.Controls(Field("program").ToString()).Text = String.Join(vbLf, lines))
         Press("ASSEMBLE CODE INTO RAM ", "RESET")
         Await("", Function() Box("outputBox"))
@@ -127,10 +123,22 @@ Public Class LmcModuleTests
 
     <Fact>
     Public Sub RunTakesKeypadInputAndOutputsIt()
+        Assemble("INP", "STA a", "INP", "STA b", "LDA a", "SUB b", "BRP pos", "LDA b", "SUB a", "pos OUT", "HLT", "a DAT", "b DAT")
+        Run("7", "Enter", "4", "2", "Enter")
+        Await("35" & vbCrLf, Function() Box("outputBox"))
+        Await("10", Function() Box("pCounterBox"))
+        Assert.Equal("7 42", String.Join(" ", Ram(13).Split(" "c).Skip(11)))
+    End Sub
+
+    <Fact>
+    Public Sub StepWaitsAtInpUntilEnterLoadsTheValue()
         Assemble("INP", "OUT", "HLT")
-        Run("4", "2", "Enter")
-        Await("42" & vbCrLf, Function() Box("outputBox"))
-        Await("2", Function() Box("pCounterBox"))
+        Press("STEP", "STEP")
+        Assert.Equal("0", Box("pCounterBox"))
+        Press("5", "Enter")
+        Await("INPUT value loaded into the accumulator, STEP to continue", Function() Box("messageBox"))
+        Press("STEP", "STEP")
+        Await("5" & vbCrLf, Function() Box("outputBox"))
     End Sub
 
     <Fact>
