@@ -127,7 +127,7 @@ Public Class LmcModuleTests
         Run("7", "Enter", "4", "2", "Enter")
         Await("35" & vbCrLf, Function() Box("outputBox"))
         Await("10", Function() Box("pCounterBox"))
-        Assert.Equal("7 42", String.Join(" ", Ram(13).Split(" "c).Skip(11)))
+        Assert.Equal("901 311 901 312 511 212 809 512 211 902 0 7 42", Ram(13))
     End Sub
 
     <Fact>
