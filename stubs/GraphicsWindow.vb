@@ -46,10 +46,11 @@ Namespace Microsoft.SmallBasic.Library
                      End Function)
         End Sub
 
-        ' An image file that cannot be read gives Nothing, and so draws nothing.
+        ' An image file that cannot be read gives Nothing, and so draws nothing. A path written
+        ' with backslashes is read with this system's separator.
         Friend Shared Function LoadImage(file As String) As Image
             Try
-                Return Image.FromFile(file)
+                Return Image.FromFile(file.Replace("\"c, IO.Path.DirectorySeparatorChar))
             Catch
                 Return Nothing
             End Try

@@ -163,7 +163,7 @@ namespace LMC
 				textBox3.AppendText(" HaLT!" + "\r\n");
 			}
 //check any other instructions that are 3 digits long
-			else if (mykode.Length == 3)
+			else if (mykode.Length == 3 && mykode[0] != '-')
 			{
 				//extract instruction from kode string
 				int command = int.Parse(mykode.Substring(0,1));
@@ -181,7 +181,7 @@ namespace LMC
 				switch (command)
 				{
 					//instruction mode
-					case 0: break; //NOP
+					case 0: cpu.counter++; break; //NOP
 
 					case 1: //ADD
 						textBox3.AppendText("ADD contents of box " + addr + " [" + ram[addr] + "] to the accumulator" + "\r\n");
@@ -202,6 +202,11 @@ namespace LMC
 	ram_txtbox[addr].BackColor = Color.Yellow;
 						ram[addr] = cpu.accumulator;
 						cpu.counter++;
+						break;
+
+					case 4: //no such instruction
+						textBox3.AppendText("ERROR! Unknown instruction " + mykode + "\r\n");
+						cpu.state = mystate.HALT;
 						break;
 
 					case 5: //LDA
@@ -288,6 +293,9 @@ namespace LMC
 
 						break;
 				}
+
+				// The counter has two digits, so it wraps from box 99 back to box 0.
+				cpu.counter %= ram.Length;
 
 				textBox3.AppendText("\r\n");
 			}
@@ -803,6 +811,13 @@ namespace LMC
 			}
 		}
 
+		//memory holds only ram.Length lines
+		if (prog_codes.Count > ram.Length)
+		{
+			error = true;
+			textBox3.AppendText("Error : Program has more than " + ram.Length + " lines" + "\r\n");
+		}
+
 		//if errors found abort and display them
 		if (error)
 		{
@@ -962,6 +977,7 @@ namespace LMC
 		// name.
 		current_file = "";
 		saved = false;
+		this.set_title();
 	}
 
 

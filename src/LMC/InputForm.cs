@@ -82,7 +82,7 @@ namespace LMC
         {
             int value = 0;
             // A second parse is kept because Enter reaches this check too. Values outside 0..999
-            // pass unchanged to the caller.
+            // never get here, as Done stays off for them.
             bool flag = int.TryParse(this.textBox1.Text, out value);
             if (flag)
             {
@@ -94,10 +94,9 @@ namespace LMC
         private void textBox1_TextChanged(object sender, EventArgs e)
         {
             // Runs on every edit, including the empty text at start, so the button is disabled
-            // until the text parses. TryParse accepts any int, so "-5" or "1500" still enables it
-            // despite the label's range.
+            // until the text parses to a number in the label's range 0..999.
             int num = -1;
-            bool flag = !int.TryParse(this.textBox1.Text, out num);
+            bool flag = !int.TryParse(this.textBox1.Text, out num) || num < 0 || num > 999;
             if (flag)
             {
                 this.button1.Enabled = false;
@@ -128,14 +127,14 @@ namespace LMC
             if (flag)
             {
                 int value = 0;
-                bool flag2 = int.TryParse(this.textBox1.Text, out value);
+                bool flag2 = int.TryParse(this.textBox1.Text, out value) && value >= 0 && value <= 999;
                 if (flag2)
                 {
                     this.value = value;
                     base.Close();
                 }
-                // Set for every Return press, even when the text doesn't parse, in which case the
-                // form stays open with value unchanged.
+                // Set for every Return press, even when the text doesn't parse to a number in
+                // range, in which case the form stays open with value unchanged.
                 e.Handled = true;
             }
         }

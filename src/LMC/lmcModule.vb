@@ -57,9 +57,9 @@ Module lmcModule
         inputX = 308 'position of calculator
         inputY = 430 'position of calculator
 
-        GraphicsWindow.DrawImage(CurDir() & "..\Resources\lmc_graphic.png", 0, 0)
+        GraphicsWindow.DrawImage(CurDir() & "\..\Resources\lmc_graphic.png", 0, 0)
 
-        pc_marker = Shapes.AddImage(CurDir() & "..\Resources\pc_marker.png")
+        pc_marker = Shapes.AddImage(CurDir() & "\..\Resources\pc_marker.png")
         Shapes.Move(pc_marker, 479, 46)
 
         GraphicsWindow.Show()
@@ -331,6 +331,7 @@ Module lmcModule
                 tempWordText = ""
                 lineCount = lineCount + 1
                 wordCount = 1
+                If lineCount > 99 Then Exit For 'the word table holds lines 0 to 99
 
             ElseIf letterCode > 32 Then
                 tempWordText = tempWordText + letterText   'putting words into the array(to be examined in checkline)
@@ -346,8 +347,8 @@ Module lmcModule
         finalCode = ""
 
         'Check to see if the user has gone over line 99
-        If lineCount > 99 Then
-            lineCount = 99
+        If lineCount > 100 Then
+            lineCount = 100
 
         End If
 
@@ -388,7 +389,7 @@ Module lmcModule
             Next 'end of the rows
 
             If wordText(r, labelPosition) <> "" Then '  Checking for a label after opcode position - stores address
-                For q As Integer = 0 To lineCount
+                For q As Integer = 0 To lineCount - 1
 
                     ' Labels are matched against the first word of every line, and the last match
                     ' wins. The line number becomes the address.
@@ -596,6 +597,7 @@ Module lmcModule
 
             End If
 
+            If pCounter > 99 Then pCounter = 0 'the counter has two digits, so box 99 is followed by box 0
             updatePC() 'so when code is run relative to the PC number the code links together 
 
             ' Step mode runs exactly one instruction per click.

@@ -6,7 +6,9 @@ Public Class LmcModuleTests
     Private Shared ReadOnly startMessage As String = Start()
     Private Shared ReadOnly startRam As String = Ram(100)
 
+    ' Started beside src/Resources, as the README starts it.
     Private Shared Function Start() As String
+        ChDir(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "src", "bin"))
         program.Assembly.EntryPoint.Invoke(Nothing, Nothing)
         Return Box("messageBox")
     End Function
@@ -94,6 +96,7 @@ Public Class LmcModuleTests
         Assert.Equal(Drawing.Color.LightBlue.ToArgb(), Window.BackColor.ToArgb())
         Assert.Equal(String.Join(" ", Enumerable.Repeat("0", 100)), startRam)
         Assert.Equal(10, Window.Controls.OfType(Of Button)().Count(Function(b) b.Text.Length = 1 AndAlso Char.IsDigit(b.Text(0))))
+        Assert.NotNull(Window.Controls.OfType(Of PictureBox)().Single().Image)
     End Sub
 
     <Fact>
@@ -101,6 +104,9 @@ Public Class LmcModuleTests
         Assemble("INP", "OUT", "HLT")
         Assert.Equal("901 902 0", Ram(3))
         Assert.Equal("0 INP" & vbCrLf & "1 OUT" & vbCrLf & "2 HLT" & vbCrLf, Box("codeDisplay"))
+        Assemble(Enumerable.Repeat("OUT", 101).ToArray())
+        Await(String.Join(" ", Enumerable.Repeat("902", 100)), Function() Ram(100))
+        Assert.EndsWith("99 OUT" & vbCrLf, Box("codeDisplay"))
     End Sub
 
     <Fact>
@@ -192,6 +198,10 @@ Public Class LmcModuleTests
         Press("STEP")
         Await("9" & vbCrLf, Function() Box("outputBox"))
         Assert.Equal("2", Box("pCounterBox"))
+        Assemble(New String() {"BRA last"}.Concat(Enumerable.Repeat("HLT", 98)).Concat({"last OUT"}).ToArray())
+        Press("STEP", "STEP")
+        Await("0" & vbCrLf, Function() Box("outputBox"))
+        Await("0", Function() Box("pCounterBox"))
     End Sub
 
     <Fact>
