@@ -762,11 +762,11 @@ namespace LMC
 		//grab the labels
 		foreach (string mystring in prog_codes)
 		{
-			int sys123 = mystring.IndexOf(" ");
+			int space = mystring.IndexOf(" ");
 			
-			if (sys123 > 0)
+			if (space > 0)
 			{
-				string label = mystring.Substring(0,sys123);
+				string label = mystring.Substring(0,space);
 				
 				//is string an instruction? or does it match an existing label?
 				if (!is_instruction(label))
@@ -787,11 +787,11 @@ namespace LMC
 		//look for any missing labels - have to do this after assigning labels above
 		foreach (string mystring in prog_codes)
 		{
-			int sys123 = mystring.LastIndexOf(" ");
+			int last_space = mystring.LastIndexOf(" ");
 			
-			if (sys123 > 0)
+			if (last_space > 0)
 			{
-				string label = mystring.Substring(sys123 + 1);
+				string label = mystring.Substring(last_space + 1);
 
 				//is string a number or an instruction? or does it match an existing label?
 				//if it's none of these things, there's no label to be found
@@ -837,11 +837,11 @@ namespace LMC
 		{
 			string mystring = prog_codes[i1];
 
-			int sys123 = mystring.IndexOf(" ");
+			int space = mystring.IndexOf(" ");
 
-			if (sys123 > 0)
+			if (space > 0)
 			{
-				string label = mystring.Substring(0,sys123);
+				string label = mystring.Substring(0,space);
 				
 				//is string an instruction? or does it match an existing label?
 				if (!is_instruction(label))
@@ -849,7 +849,7 @@ namespace LMC
 					textBox3.AppendText("[" + label + "] Address = " + loc.ToString() + "\r\n");
 					
 					//remove the label from the instruction line
-					prog_codes[i1] = prog_codes[i1].Substring(sys123 + 1);
+					prog_codes[i1] = prog_codes[i1].Substring(space + 1);
 					                    
                     //there will be other lines using this label - so need to substitute to correct address
                     //change it from a branch to a line number => 600 to maybe jump to 21 cf. 604
@@ -857,18 +857,17 @@ namespace LMC
 			        {
                         string line_label = prog_codes[i2];
                         				
-						string string999 = " ";
-                        int locat1 = line_label.LastIndexOf(string999);                        
-                        line_label = line_label.Substring(locat1+string999.Length);
+                        int last_space = line_label.LastIndexOf(" ");                        
+                        line_label = line_label.Substring(last_space + 1);
 
 						// Only the last word of each line is compared, and only on lines that
 						// contain a space. A mnemonic word therefore never gets rewritten as an
 						// address.
-						if (locat1 > 0)
+						if (last_space > 0)
 						{	
 							if (line_label == label)
 							{
-							prog_codes[i2] = prog_codes[i2].Substring(0, locat1) + " " + loc.ToString();
+							prog_codes[i2] = prog_codes[i2].Substring(0, last_space) + " " + loc.ToString();
 							}
 						}
 			        }
