@@ -72,9 +72,9 @@ namespace LMC
 		private mycpu cpu;
 
 		//determine whether line of kode contains an instruction
-		private bool is_instruction(string aint)
+		private bool is_instruction(string word)
 		{
-			string match = aint.ToUpper();
+			string match = word.ToUpper();
 
 			if (inst.Contains(match))
 			{
@@ -687,18 +687,18 @@ namespace LMC
 	private void update_ram(System.Object sender, EventArgs e)
 	{
 		// Runs on every edit of a memory box, keeping ram[] in step with the text. Text that is
-		// not a number is replaced by "0". foo is 0 after a failed TryParse, so ram also gets 0.
-		bool nint;
+		// not a number is replaced by "0". number is 0 after a failed TryParse, so ram also gets 0.
+		bool is_number;
 		for (int r=0;r<ram_txtbox.Length;r++)
 		{
 			if (sender == ram_txtbox[r])
 			{
 				if (ram_txtbox[r].Text.Length > 0)
 				{
-					int foo = 0;
-					nint = int.TryParse(ram_txtbox[r].Text, out foo);
-					if (!nint) ram_txtbox[r].Text = "0";
-					ram[r] = foo;                
+					int number = 0;
+					is_number = int.TryParse(ram_txtbox[r].Text, out number);
+					if (!is_number) ram_txtbox[r].Text = "0";
+					ram[r] = number;                
 				}
 				else
 				{
