@@ -171,7 +171,7 @@ namespace LMC
 				int addr = int.Parse(mykode.Substring(1,2));
 
 				//check whether address in range
-				if ((addr < 0) || (addr >= 100))
+				if ((addr < 0) || (addr >= ram.Length))
 				{
 					textBox3.AppendText("ERROR! Address " + addr.ToString() + " is out of range, should be 0 - 99" + "\r\n");
 					cpu.state = mystate.HALT;
