@@ -1169,12 +1169,9 @@ namespace LMC
 	//hilarious - it's easier to remove [] parameters to this function and use current_file!
 	private void set_title()
 	{
-		string str = "";
-
 		if (current_file != "")
 		{
-			str = current_file;	
-			this.Text = str + " - " + prog_name;
+			this.Text = current_file + " - " + prog_name;
 			
 			if (!saved) this.Text = this.Text + " [unsaved]";
 		}
@@ -1182,8 +1179,7 @@ namespace LMC
 		{
 			if (!saved)
 			{
-				str = "Untitled - " + prog_name;
-				this.Text = str + " [unsaved]";
+				this.Text = "Untitled - " + prog_name + " [unsaved]";
 			}
 		    else //changed to maintain my title
 		    {
