@@ -83,8 +83,7 @@ namespace LMC
             int value = 0;
             // A second parse is kept because Enter reaches this check too. Values outside 0..999
             // never get here, as Done stays off for them.
-            bool flag = int.TryParse(this.textBox1.Text, out value);
-            if (flag)
+            if (int.TryParse(this.textBox1.Text, out value))
             {
                 this.value = value;
                 base.Close();
@@ -95,9 +94,8 @@ namespace LMC
         {
             // Runs on every edit, including the empty text at start, so the button is disabled
             // until the text parses to a number in the label's range 0..999.
-            int num = -1;
-            bool flag = !int.TryParse(this.textBox1.Text, out num) || num < 0 || num > 999;
-            if (flag)
+            int number = -1;
+            if (!int.TryParse(this.textBox1.Text, out number) || number < 0 || number > 999)
             {
                 this.button1.Enabled = false;
             }
@@ -123,12 +121,10 @@ namespace LMC
 
         private void textBox1_KeyUp(object sender, KeyEventArgs e)
         {
-            bool flag = e.KeyCode == Keys.Return;
-            if (flag)
+            if (e.KeyCode == Keys.Return)
             {
                 int value = 0;
-                bool flag2 = int.TryParse(this.textBox1.Text, out value) && value >= 0 && value <= 999;
-                if (flag2)
+                if (int.TryParse(this.textBox1.Text, out value) && value >= 0 && value <= 999)
                 {
                     this.value = value;
                     base.Close();
