@@ -124,7 +124,9 @@ namespace LMC
             if (e.KeyCode == Keys.Return)
             {
                 int value = 0;
-                if (int.TryParse(this.textBox1.Text, out value) && value >= 0 && value <= 999)
+                // Done is on only for a number in 0..999 (see textBox1_TextChanged), and Enter
+                // takes the same values.
+                if (this.button1.Enabled && int.TryParse(this.textBox1.Text, out value))
                 {
                     this.value = value;
                     base.Close();
